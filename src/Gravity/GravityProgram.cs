@@ -84,8 +84,8 @@ namespace Gravity
         /// </summary>
         private void createParticles(int number, CreationType type)
         {
-            particles = new List<Particle>();
             int maxMass = 30000 / number;
+            particles = new List<Particle>();
             switch (type)
             {
                 case CreationType.distributed:
@@ -145,7 +145,7 @@ namespace Gravity
         {
             using (StreamReader sr = new StreamReader(fileURL))
             {
-                particles = new List<Particle>();
+                List<Particle> loaded = new List<Particle>();
                 PointF p = new PointF();
                 PointF v = new PointF();
 
@@ -160,8 +160,9 @@ namespace Gravity
                     p.Y = float.Parse(data[2]);
                     v.X = float.Parse(data[3]);
                     v.Y = float.Parse(data[4]);
-                    particles.Add(new Particle(m, p, v));
+                    loaded.Add(new Particle(m, p, v));
                 }
+                particles = loaded;
             }
         }
         /// <summary>

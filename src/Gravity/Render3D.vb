@@ -744,8 +744,8 @@ Public Class Render3D
             ab = p1.x(2) - p0.x(2)
         End If
 
-        Dim kx0 As Double = p0.x(0) - p0buf.x(0)
-        Dim kx1 As Double = p1.x(0) - p1buf.x(0)
+        Dim kx0 As Double = p0buf.x(0) - p0.x(0)
+        Dim kx1 As Double = p1buf.x(0) - p1.x(0)
 
         p0buf.x(2) = kx0 * ab + p0.x(2)
         p1buf.x(2) = kx1 * ab + p1.x(2)
@@ -1626,7 +1626,7 @@ Public Class Render3D
 
     ''' <summary>
     ''' Fills the whole projected ellipse with per-pixel depth, normal and shading. Unlike
-    ''' DrawEllipse it writes exact depths. Render calls it before DrawEllipse.
+    ''' DrawEllipse it writes exact depths. Render calls it after DrawEllipse.
     ''' </summary>
     Public Sub FillEllipse(ByRef rgbValues As Byte(), ByVal bmpWidth As Integer, ByVal vcol As Color, ByVal w As Integer, ByVal h As Integer, ByVal l As Integer, ByVal t As Integer, ByVal v1 As Vector, ByVal v2 As Vector, ByVal r As Double, ByVal mtr As Material, ByVal cmrmat As Matrix)
         If (v1.x(3) < 0 Or v2.x(3) < 0) Then Exit Sub
@@ -2078,11 +2078,12 @@ Public Class Render3D
                 t2.x(3) = v2.x(3)
             End If
 
-            ' The fill must come before the outline, so the outline's nudged depth lands last.
-            If Not Sphr.buf(k).v.tcol = System.Drawing.Color.Black And b = True Then
-                FillEllipse(rgbValues, bmpWidth, Sphr.buf(k).v.vcol, w, h, l, t, v1, v2, Sphr.buf(k).v.r, Sphr.buf(k).v.mtr, bufm)
-            End If
+            ' The outline must come before the fill, as for triangles: its nudged depth makes the
+            ' fill's strict depth test leave it showing.
             DrawEllipse(rgbValues, bmpWidth, Sphr.buf(k).v.vcol, w, h, l, t, v1, v2, Sphr.buf(k).v.r, Sphr.buf(k).v.mtr, bufm)
+            If Not Sphr.buf(k).v.tcol = System.Drawing.Color.Black And b = True Then
+                FillEllipse(rgbValues, bmpWidth, Sphr.buf(k).v.tcol, w, h, l, t, v1, v2, Sphr.buf(k).v.r, Sphr.buf(k).v.mtr, bufm)
+            End If
 
 
             If bfg Then
