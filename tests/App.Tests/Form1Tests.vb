@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -18,14 +14,21 @@ Public Class RunningForm1
     Public Sub New()
         Directory.CreateDirectory(Dir)
         Environment.CurrentDirectory = Dir
+        Dim failure As Exception = Nothing
         ui = New Thread(Sub()
-                            Form = New Form1()
-                            AddHandler Form.Shown, Sub() loaded.Set()
-                            Application.Run(Form)
+                            Try
+                                Form = New Form1()
+                                AddHandler Form.Shown, Sub() loaded.Set()
+                                Application.Run(Form)
+                            Catch ex As Exception
+                                failure = ex
+                                loaded.Set()
+                            End Try
                         End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
         loaded.WaitOne(TimeSpan.FromMinutes(2))
+        If failure IsNot Nothing Then Throw New InvalidOperationException("Form1 did not start", failure)
     End Sub
 
     Public Function OnUi(Of T)(f As Func(Of T)) As T

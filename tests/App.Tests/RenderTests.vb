@@ -1,12 +1,4 @@
 Public Class RenderTests
-    Private Shared Function P(x As Double, y As Double, z As Double) As Vector
-        Dim v As New Vector(4, True)
-        v.x(1) = x
-        v.x(2) = y
-        v.x(3) = z
-        Return v
-    End Function
-
     Private Shared Function Moved(z As Double) As Local
         Dim l As New Local
         Dim m As New Matrix(4)

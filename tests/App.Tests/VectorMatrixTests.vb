@@ -1,12 +1,17 @@
-Public Class VectorMatrixTests
-    Private Shared Function P(x As Double, y As Double, z As Double) As Vector
+''' <summary>
+''' The homogeneous point (1, x, y, z).
+''' </summary>
+Public Module Points
+    Public Function P(x As Double, y As Double, z As Double) As Vector
         Dim v As New Vector(4, True)
         v.x(1) = x
         v.x(2) = y
         v.x(3) = z
         Return v
     End Function
+End Module
 
+Public Class VectorMatrixTests
     Private Shared Sub Near(a As Vector, b As Vector)
         For i As Integer = 0 To a.x.Length - 1
             Assert.Equal(a.x(i), b.x(i), 9)
