@@ -1003,11 +1003,11 @@ Public Class Sphere
             Dim p As New Pen(v.vcol)
 
             ' Projected coordinates are scaled by half the width and height, then shifted by l and
-            ' t.
+            ' t. y is negated because screen y grows downward, so the top edge comes from sa2.
             Dim sx As Integer = CInt(sa.x(1) * (w / 2)) + l
-            Dim sy As Integer = CInt(sa.x(2) * (h / 2)) + t
+            Dim sy As Integer = CInt(-sa2.x(2) * (h / 2)) + t
             Dim sdx As Integer = Math.Abs(CInt(sa2.x(1) * (w / 2)) + l - sx)
-            Dim sdy As Integer = Math.Abs(CInt(sa2.x(2) * (h / 2)) + t - sy)
+            Dim sdy As Integer = Math.Abs(CInt(-sa.x(2) * (h / 2)) + t - sy)
             Dim sr As New Rectangle(sx, sy, sdx, sdy)
             ' A black fill colour means outline only, and a False b turns filling off for every
             ' sphere.

@@ -268,7 +268,24 @@ Namespace Gravity
         End Sub
 
         Public Sub Translate2(ByVal e As System.Windows.Forms.MouseEventArgs, ByRef cmr As Local, ByVal a As Integer)
+            Dim pt As New Point(e.Location.X - Width / 2.0, 0 - e.Location.Y + Height / 2.0)
+            Dim direction As New Vector(4, True)
+            direction = direction.ZeroVec
+            direction.X(1) = pt.X / Width * ZoomRate
+            direction.X(2) = pt.Y / Height * ZoomRate
+            Dim tmp As Matrix
+            tmp = cmr.lcl.buf(a).Clone
+            tmp.x(1).x(0) = 0
+            tmp.x(2).x(0) = 0
+            tmp.x(3).x(0) = 0
 
+            ' The offset is subtracted, the opposite of Translate3, as YawAndPitch2 turns the
+            ' opposite way to YawAndPitch3. The camera moves to the side opposite the cursor, so
+            ' the scene follows it.
+            direction = tmp * direction
+            cmr.lcl.buf(a).x(1).x(0) -= direction.x(1)
+            cmr.lcl.buf(a).x(2).x(0) -= direction.x(2)
+            cmr.lcl.buf(a).x(3).x(0) -= direction.x(3)
         End Sub
 
         Public Sub YawAndPitch3(ByVal e As System.Windows.Forms.MouseEventArgs)

@@ -1929,7 +1929,8 @@ Public Class Render3D
         Next
 
         ' 光源の位置を更新
-        lgt.Mat = lgt.px.Mat
+        ' A default Light has no px and keeps its Mat.
+        If lgt.px IsNot Nothing Then lgt.Mat = lgt.px.Mat
 
         ' Draw Polygon
         For k = 0 To Poly.Count - 1

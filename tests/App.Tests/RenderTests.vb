@@ -13,15 +13,27 @@ Public Class RenderTests
         Return New Light(Color.FromArgb(64, 64, 64), Color.White, Moved(-5), k, Color.Gray, P(0, 0, 1), True)
     End Function
 
-    Private Shared Function Count(bmp As Bitmap, c As Color) As Integer
-        Dim n As Integer = 0
+    Private Shared Function Pixels(bmp As Bitmap, c As Color) As List(Of Point)
+        Dim r As New List(Of Point)
         For y As Integer = 0 To bmp.Height - 1
             For x As Integer = 0 To bmp.Width - 1
                 Dim q As Color = bmp.GetPixel(x, y)
-                If q.A > 0 And q.R > 0 = (c.R > 0) And q.G > 0 = (c.G > 0) And q.B > 0 = (c.B > 0) Then n += 1
+                If q.A > 0 And q.R > 0 = (c.R > 0) And q.G > 0 = (c.G > 0) And q.B > 0 = (c.B > 0) Then r.Add(New Point(x, y))
             Next
         Next
-        Return n
+        Return r
+    End Function
+
+    Private Shared Function Count(bmp As Bitmap, c As Color) As Integer
+        Return Pixels(bmp, c).Count
+    End Function
+
+    Private Shared Function Drawn(r3d As Render3D) As Bitmap
+        Dim bmp As New Bitmap(300, 300)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            r3d.Render(g, bmp, 300, 300, 150, 150, True)
+        End Using
+        Return bmp
     End Function
 
     <Theory>
@@ -134,5 +146,77 @@ Public Class RenderTests
         Dim none() As Double = {0.0, 0.0, 0.0}
         lgt = New Light(Color.White, Color.White, New Local, none, Color.White, P(0, 0, 1), True)
         Assert.Equal(Color.White.ToArgb, lgt.GetColor(Color.White, side, at10, New Material, id, False).ToArgb)
+    End Sub
+
+    <Fact>
+    Public Sub Render3DWithoutALightDrawsUnlitColours()
+        Dim seg() As LineData = {New LineData({P(-3, -2, 0), P(3, -2, 0)}, Color.Yellow, New Material)}
+        Dim lines As New MyQueue(Of Line)
+        lines.Enqueue(New Line(Moved(6), seg))
+        Dim tri() As Triangle = {New Triangle({P(-3, 0, 0), P(-2, 2, 0), P(-1, 0, 0)}, P(0, 0, -1), Color.Blue, Color.Magenta, New Material)}
+        Dim polys As New MyQueue(Of Polygon)
+        polys.Enqueue(New Polygon(Moved(6), tri))
+        Dim spheres As New MyQueue(Of Sphere)
+        spheres.Enqueue(New Sphere(Moved(6), New SphereData(P(2, 1, 0), 1, Color.Red, Color.Lime, New Material)))
+        Dim bmp As Bitmap = Drawn(New Render3D(New Local, lines, polys, spheres, New Frustum(1, 30, -1, 1, -1, 1)))
+        Assert.True(Count(bmp, Color.Yellow) > 50, "line")
+        Assert.True(Count(bmp, Color.Magenta) > 50, "polygon filled with tcol, unlit")
+        Assert.True(Count(bmp, Color.Lime) > 50, "sphere filled with tcol, unlit")
+    End Sub
+
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub SphereAndLineAgreeWithRender3DAboutUp(frustum As Boolean)
+        Dim fr As New Frustum(1, 30, -1, 1, -1, 1)
+        Dim seg() As LineData = {New LineData({P(-3, 1, 0), P(3, 1, 0)}, Color.Yellow, New Material)}
+        Dim sd As New SphereData(P(0, 1, 0), 0.5, Color.Red, Color.Lime, New Material)
+        Dim ln As Line = If(frustum, New Line(Moved(5), seg, fr), New Line(Moved(5), seg))
+        Dim sp As Sphere = If(frustum, New Sphere(Moved(5), sd, fr), New Sphere(Moved(5), sd))
+        Dim bmp As New Bitmap(300, 300)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            sp.Render(New Local, g, 300, 300, 150, 150, True)
+            ln.Render(New Local, g, 300, 300, 150, 150, True)
+        End Using
+        Dim spheres As New MyQueue(Of Sphere)
+        spheres.Enqueue(sp)
+        Dim ref As Bitmap = Drawn(If(frustum, New Render3D(New Local, spheres, fr, Lit), New Render3D(New Local, spheres, 1, 2, Lit)))
+        Dim lineY As Integer = Pixels(bmp, Color.Yellow)(0).Y
+        Dim gdi As List(Of Point) = Pixels(bmp, Color.Lime)
+        Dim r3d As List(Of Point) = Pixels(ref, Color.Lime)
+        Assert.True(lineY < 150, "line above the centre")
+        Assert.InRange(lineY, gdi.Min(Function(q) q.Y), gdi.Max(Function(q) q.Y))
+        Assert.InRange(CInt(gdi.Average(Function(q) q.Y)), r3d.Min(Function(q) q.Y), r3d.Max(Function(q) q.Y))
+    End Sub
+
+    <Fact>
+    Public Sub MiddleDragPansTheVersion2CameraSoTheSceneFollowsTheCursor()
+        ' Slot 0 turns the camera a quarter turn about its view axis, slot 1 sets it 5 back.
+        Dim cmr As New Local
+        Dim m As Matrix = New Matrix(4).UnitMat
+        cmr.lcl.Enqueue(m.RotAxisMat(New Vector(4, True).UnitVec(3), Math.PI / 2))
+        m.x(3).x(0) = -5
+        cmr.lcl.Enqueue(m)
+        Dim seg() As LineData = {New LineData({P(-1, 0, 0), P(1, 0, 0)}, Color.Yellow, New Material)}
+        Dim lines As New MyQueue(Of Line)
+        lines.Enqueue(New Line(New Local, seg))
+        Dim spheres As New MyQueue(Of Sphere)
+        spheres.Enqueue(New Sphere(New Local, New SphereData(P(0, 1, 0), 0.5, Color.Red, Color.Lime, New Material)))
+        Dim shot = Function() Drawn(New Render3D(cmr, lines, spheres, New Frustum(1, 30, -1, 1, -1, 1), Lit))
+        Dim before As Bitmap = shot()
+
+        Dim mc As New MouseCamera(New Matrix(4).UnitMat, 300, 300)
+        mc.MouseDown(Nothing, New MouseEventArgs(MouseButtons.Middle, 1, 150, 150, 0))
+        mc.UpdateFrame2(cmr, 0, 1)
+        Assert.Equal(Pixels(before, Color.Yellow), Pixels(shot(), Color.Yellow))
+        mc.MouseMove(Nothing, New MouseEventArgs(MouseButtons.Middle, 0, 290, 10, 0))
+        mc.UpdateFrame2(cmr, 0, 1)
+        Dim after As Bitmap = shot()
+        For Each c As Color In {Color.Yellow, Color.Lime}
+            Dim b0 As List(Of Point) = Pixels(before, c)
+            Dim b1 As List(Of Point) = Pixels(after, c)
+            Assert.True(b1.Average(Function(q) q.X) > b0.Average(Function(q) q.X) + 5, c.Name & " moves right")
+            Assert.True(b1.Average(Function(q) q.Y) < b0.Average(Function(q) q.Y) - 5, c.Name & " moves up")
+        Next
     End Sub
 End Class
