@@ -51,10 +51,7 @@ Public Class RenderTests
         Else
             r3d = New Render3D(New Local, lines, spheres, 1, 2, Lit)
         End If
-        Dim bmp As New Bitmap(200, 200)
-        Using g As Graphics = Graphics.FromImage(bmp)
-            r3d.Render(g, bmp, 200, 200, 100, 100, True)
-        End Using
+        Dim bmp As Bitmap = Drawn(r3d)
         Assert.True(Count(bmp, Color.Lime) > 20, "sphere filled with tcol")
         Assert.True(Count(bmp, Color.Red) > 5, "sphere outlined with vcol")
         Assert.True(Count(bmp, Color.Yellow) > 100, "line")
