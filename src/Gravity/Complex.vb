@@ -15,13 +15,14 @@ Public Class Complex
 
     ''' <summary>
     ''' The result is a bitmask, not an order. Bit 0 is set when the real parts differ and bit 1
-    ''' when the imaginary parts differ, so (1,2) against (1,3) gives 2. Only 0 means equal. obj
-    ''' must be a Complex or the cast fails.
+    ''' when the imaginary parts differ, so (1,2) against (1,3) gives 2. Only 0 means equal. Nothing,
+    ''' or an object that is not a Complex, gives 3.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
         Dim ret As Integer = 0
         Dim lh As Complex = Me
-        Dim rh As Complex = CType(obj, Complex)
+        Dim rh As Complex = TryCast(obj, Complex)
+        If rh Is Nothing Then Return &H3
         For i As Integer = 0 To 1
             If lh.c.x(i) <> rh.c.x(i) Then
                 ret = ret Or (1 << i)

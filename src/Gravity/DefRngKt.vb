@@ -33,7 +33,7 @@ Public Class RngKt
         '相対位置ベクトルdx、距離r、
         '加速度ベクトルnrm、スカラーpowを計算する
         If swa Or swc Then
-            For i = 0 To n - 1
+            For i = 0 To n
                 If swa Then
                     For j = i + 1 To n
                         tmp = 0
@@ -522,6 +522,8 @@ Public Class RngKt
             bx += 1
             Dim bb As Byte() = Exponent2Bytes(bx)
             b = AndExponent(b, bb)
+            ' Past 15 the low nibble wraps to 0 and the carry goes into the exponent bits of byte 7.
+            If bx = 16 Then b(7) = CByte(b(7) + 1)
         End If
         b = AndFraction(b, fb)
         ret = Bytes2Double(b)
@@ -856,9 +858,10 @@ Public Class Sphere
 #End Region
     'クローンを作る---------------------------------------------------
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        ' The copy is built without a Frustum, so its BInf stays True and it renders through
-        ' Infinity.
+        ' The copy takes BInf and a copy of Frs, so it renders through the same projection.
         Dim p As New Sphere(DirectCast(Me.Local.Clone, Local), DirectCast(v.Clone, SphereData), Range, Base, DirectCast(Me.Label.Clone, Label))
+        p.BInf = BInf
+        If Frs IsNot Nothing Then p.Frs = DirectCast(Frs.Clone, Frustum)
         Return p
     End Function
 
@@ -1014,9 +1017,11 @@ Public Class Sphere
             If v.tcol <> Color.Black And b Then
                 Dim sb As New SolidBrush(v.tcol)
                 gPic.FillEllipse(sb, sr)
+                sb.Dispose()
             End If
 
             gPic.DrawEllipse(p, sr)
+            p.Dispose()
 
         End If
     End Sub

@@ -55,9 +55,9 @@ namespace Gravity
             g.Flush(System.Drawing.Drawing2D.FlushIntention.Flush);
             g.Dispose();
             pBox.Refresh();
-            // The Image reference still points at bmp here, so bmp itself gets disposed and then
-            // reassigned.
-            pBox.Image.Dispose();
+            // The Image reference still points at bmp here; only another image is disposed, since
+            // bmp stays the box's image.
+            if (pBox.Image != bmp) pBox.Image.Dispose();
             pBox.Image = bmp;
             g = Graphics.FromImage(bmp);
         }
@@ -73,7 +73,9 @@ namespace Gravity
 
             List<Color> colors = particle.getColorHistory(particle.locationHistory.Count);
 
-            for (int i = 0; i < length-1; i++)
+            // The colour list is empty until the trail is first trimmed, and then holds 5*(count/5)
+            // colours, so only points that have a colour are drawn.
+            for (int i = 0; i < length-1 && i < colors.Count; i++)
             {
 
                 Color c = colors[i];

@@ -11,6 +11,7 @@ namespace Gravity {
 		Point center;
 		int axisMarkLength = 10;
 		Pen axisPen = new Pen(new SolidBrush(Color.Black));
+		Font axisFont = new Font("Arial", 10);
 
 		public DrawingUnit(PictureBox pictureBox) {
 			sizeX = pictureBox.Width;
@@ -41,7 +42,7 @@ namespace Gravity {
 				g.DrawLine(axisPen, loc, 0, loc, axisMarkLength);
 				// Labels show world coordinates, while loc is the screen offset from the view's
 				// edge.
-				g.DrawString(val.ToString(), new Font("Arial", 10), new SolidBrush(Color.Black), loc, 0);
+				g.DrawString(val.ToString(), axisFont, Brushes.Black, loc, 0);
 				val += 100;
 			}
 			//V
@@ -51,21 +52,23 @@ namespace Gravity {
 			while (val <= max) {
 				int loc = (int)val - min;
 				g.DrawLine(axisPen, 0, loc, axisMarkLength, loc);
-				g.DrawString(val.ToString(), new Font("Arial", 10), new SolidBrush(Color.Black), 0, loc);
+				g.DrawString(val.ToString(), axisFont, Brushes.Black, 0, loc);
 				val += 100;
 			}
 
 		}
 
 		private void draw(Particle particle) {
+			b.Dispose();
 			b = new SolidBrush(particle.color);
 			// subtract radius so that ball is drawn centered
 			PointF loc = new PointF((float)(particle.location.X - particle.radius - center.X + sizeX / 2), (float)(particle.location.Y - particle.radius - center.Y + sizeY / 2));
 			g.FillEllipse(b, loc.X, loc.Y, (float)(particle.radius * 2), (float)(particle.radius * 2));
 			// A trail needs two points to draw a segment.
 			if (particle.locationHistory.Count > 1) {
+				using (Pen pen = new Pen(b))
 				for (int i = 0; i < particle.locationHistory.Count - 1; i++) {
-					g.DrawLine(new Pen(b), particle.locationHistory[i].X - center.X + sizeX / 2, particle.locationHistory[i].Y - center.Y + sizeY / 2, particle.locationHistory[i + 1].X - center.X + sizeX / 2, particle.locationHistory[i + 1].Y - center.Y + sizeY / 2);
+					g.DrawLine(pen, particle.locationHistory[i].X - center.X + sizeX / 2, particle.locationHistory[i].Y - center.Y + sizeY / 2, particle.locationHistory[i + 1].X - center.X + sizeX / 2, particle.locationHistory[i + 1].Y - center.Y + sizeY / 2);
 				}
 			}
 		}

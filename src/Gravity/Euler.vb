@@ -108,6 +108,8 @@ Public Class Euler
             e = e + 1
             Dim eb() As Byte = Exponent2Bytes(e)
             b = AndExponent(b, eb)
+            ' Past 15 the low nibble wraps to 0 and the carry goes into the exponent bits of byte 7.
+            If e = 16 Then b(7) = CByte(b(7) + 1)
         End If
         b = AndFraction(b, fb)
         Dim ret As Double = Bytes2Double(b)
@@ -520,7 +522,7 @@ Label002:
             Next
             For j As Integer = i To mp.Length - 1
                 rdx(i, j) = r(i, j)
-                rdx(j, i) = r(j, i)
+                rdx(j, i) = r(i, j)
             Next
         Next
 

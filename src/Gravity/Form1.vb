@@ -324,6 +324,8 @@ Public Class Form1
 
 
         gr.Dispose()
+        ' The previous frame's bitmap is released before the new one takes its place.
+        If PictureBox.Image IsNot Nothing Then PictureBox.Image.Dispose()
         PictureBox.Image = map
     End Sub
 

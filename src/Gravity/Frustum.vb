@@ -27,12 +27,13 @@ Public Class Frustum
     ''' Returns a bit mask of the fields that differ (n &amp;H1 through t &amp;H20), not an
     ''' ordering. For example, n and t differing gives &amp;H21 = 33, and the result is never
     ''' negative. Fields compare exactly, so a NaN field never matches. Nothing raises
-    ''' NullReferenceException.
+    ''' NullReferenceException: Nothing, or an object of another type, differs in every field.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
         Dim cmp As Integer = 0
         Dim lh As Frustum = Me
-        Dim rh As Frustum = CType(obj, Frustum)
+        Dim rh As Frustum = TryCast(obj, Frustum)
+        If rh Is Nothing Then Return &H3F
         If Not lh.n = rh.n Then cmp = cmp Or &H1
         If Not lh.f = rh.f Then cmp = cmp Or &H2
         If Not lh.l = rh.l Then cmp = cmp Or &H4

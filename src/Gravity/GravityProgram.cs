@@ -53,6 +53,8 @@ namespace Gravity
         }
         private void resetCammera()
         {
+            // Like pausing, resetting is ignored until something has been created.
+            if (w == null) return;
             // Also turns off auto centring and particle following; otherwise the next step would
             // move the camera again.
             w.settings.cameraCenter.X = 0; w.settings.cameraCenter.Y = 0;

@@ -15,7 +15,8 @@ Public Class Infinity
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
         Dim cmp As Integer = 0
         Dim lh As Infinity = Me
-        Dim rh As Infinity = CType(obj, Infinity)
+        Dim rh As Infinity = TryCast(obj, Infinity)
+        If rh Is Nothing Then Return &H3
         If Not lh.Range = rh.Range Then cmp = cmp Or &H1
         If Not lh.Base = rh.Base Then cmp = cmp Or &H2
         Return cmp

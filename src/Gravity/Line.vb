@@ -23,6 +23,8 @@ Public Class Line
 			nv(i) = v(i).Clone()
 		Next i
 		Dim l As New Line(Local.Clone, nv, Range, Base, Label.Clone, Opt)
+		l.BInf = BInf
+		If Frs IsNot Nothing Then l.Frs = Frs.Clone
 		Return l
 	End Function
 
@@ -30,7 +32,8 @@ Public Class Line
 		 Implements IComparable.CompareTo
 		Dim result As Integer = 0
 		Dim lh As Line = Me
-		Dim rh As Line = obj
+		Dim rh As Line = TryCast(obj, Line)
+		If rh Is Nothing Then Return &H1
 		If (lh.Base <> rh.Base) Then result = result Or &H1
 		Return result
 	End Function
@@ -286,6 +289,7 @@ Public Class Line
 				Dim sp As New Point(CInt(ipv.x(1) * (w / 2)) + l, CInt(-ipv.x(2) * (h / 2)) + t)
 				Dim ep As New Point(CInt(ipv1.x(1) * (w / 2)) + l, CInt(-ipv1.x(2) * (h / 2)) + t)
 				gPic.DrawLine(lp, sp, ep)
+				lp.Dispose()
 			End If
 		Next i
 	End Sub

@@ -21,21 +21,22 @@ Public Class MassPoint
 	Public a As Vector
 
 	Public Function Clone() As Object Implements ICloneable.Clone
-		' The new point is sized from x, and then every vector field is replaced by the source's.
+		' The new point is sized from x, and then every vector field is replaced by a copy of the
+		' source's.
 		Dim np As New MassPoint(x.x.Length)
 		np.mass = mass
 		np.r = r
-		np.x = x
-		np.v = v
+		np.x = x.Clone
+		np.v = v.Clone
 		np.va = va
-		np.x0 = x0
-		np.x1 = x1
-		np.v1 = v1
-		np.v2 = v2
-		np.vn = vn
-		np.w = w
-		np.w1 = w1
-		np.a = a
+		np.x0 = x0.Clone
+		np.x1 = x1.Clone
+		np.v1 = v1.Clone
+		np.v2 = v2.Clone
+		np.vn = vn.Clone
+		np.w = w.Clone
+		np.w1 = w1.Clone
+		np.a = a.Clone
 		Return np
 	End Function
 

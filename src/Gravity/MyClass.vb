@@ -256,7 +256,8 @@ Public Class MyRandom
 			nmin = tmp
 		End If
 
-		ret = CInt(user * (CDbl(nmax) - nmin + 1))
+		' The magnitude of user, below 1, picks the offset from nmin, so ret lies in nmin to nmax.
+		ret = CInt(Int(Math.Abs(user) * (CDbl(nmax) - nmin + 1))) + nmin
 
 		Return ret
 	End Function
@@ -309,6 +310,7 @@ Public Class Planet
 
 		x.m_i = m_i
 		x.m_w = m_w
+		x.m_mv = m_mv
 		x.CNST_C = CNST_C
 
 		x.m_m = m_m
@@ -540,17 +542,18 @@ Public Class Planet
 			Return 0
 		End If
 
+		Dim l0 As Double = m_l0
 		If (nday < 0) Then
 			' 360000 degrees is 1000 whole turns, so the angle's sine and cosine do not change.
-			' The sum is written back to m_l0.
-			m_l0 += 360000.0
+			' The sum goes to a local, and m_l0 keeps its value.
+			l0 += 360000.0
 			' If the mean longitude is still negative, this returns 0 with xx left at zero.
-			If m_nperday * nday + m_l0 < 0.0 Then
+			If m_nperday * nday + l0 < 0.0 Then
 				Return 0
 			End If
 
 		End If
-		Dim m As Double = m_nperday * nday + m_l0
+		Dim m As Double = m_nperday * nday + l0
 		' M is computed in degrees from the daily rate and converted to radians here.
 		m = m * RAD					'm = (360*n*t/365.2564 + l0)*j0
 		Dim m_E0 As Double
@@ -753,6 +756,7 @@ Public Class Label
 	Public Sub New(pstr As String, pofs As System.Drawing.Point, pcol As System.Drawing.Color, pfnt As System.Drawing.Font)
 		offset = pofs
 		str = pstr.Clone()
+		fnt.Dispose()
 		fnt = pfnt.Clone()
 		col = pcol
 	End Sub
@@ -766,6 +770,7 @@ Public Class Label
 	Public Sub New(pstr As String, pofs As System.Drawing.Point, pfnt As System.Drawing.Font)
 		offset = pofs
 		str = pstr.Clone()
+		fnt.Dispose()
 		fnt = pfnt.Clone()
 	End Sub
 
@@ -776,6 +781,7 @@ Public Class Label
 
 	Public Sub New(pstr As String, pcol As System.Drawing.Color, pfnt As System.Drawing.Font)
 		str = pstr.Clone()
+		fnt.Dispose()
 		fnt = pfnt.Clone()
 		col = pcol
 	End Sub
@@ -787,6 +793,7 @@ Public Class Label
 
 	Public Sub New(pstr As String, pfnt As System.Drawing.Font)
 		str = pstr.Clone()
+		fnt.Dispose()
 		fnt = pfnt.Clone()
 	End Sub
 
@@ -799,6 +806,7 @@ Public Class Label
 
 		x.offset = offset
 		x.str = str.Clone()
+		x.fnt.Dispose()
 		x.fnt = fnt.Clone()
 		x.col = col
 

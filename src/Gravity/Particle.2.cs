@@ -89,7 +89,10 @@ namespace Gravity
             if (locationHistory.Count > historySize)
             {
                 locationHistory.RemoveAt(locationHistory.Count - 1);
-                colorHistory = computeColors(1, 160, 255, 60, locationHistory.Count);
+                // Each band's steps are divided by the band length, count/5, so every band runs its
+                // full range whatever the trail length.
+                int band = locationHistory.Count / 5;
+                colorHistory = computeColors(band, band, band, band, locationHistory.Count);
             }
         }
 

@@ -25,6 +25,8 @@ Public Class Polygon
             q(i) = v(i).Clone
         Next
         Dim r As New Polygon(Local.Clone, q, Range, Base, Label.Clone)
+        r.BInf = BInf
+        If Frs IsNot Nothing Then r.Frs = Frs.Clone
         Return r
     End Function
 
@@ -404,9 +406,11 @@ Public Class Polygon
                     If Not (v(i).tcol = Color.Black) And b = True Then
                         Dim sb As New SolidBrush(v(i).tcol)
                         gPic.FillPolygon(sb, gps)
+                        sb.Dispose()
                     End If
                     '枠を書く
                     gPic.DrawPolygon(pc, gps)
+                    pc.Dispose()
                 End If
 
             End If

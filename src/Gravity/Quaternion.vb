@@ -30,7 +30,8 @@ Public Class Quaternion
 
         '同じデータかのチェック
         Dim v1 As Quaternion = Me
-        Dim v2 As Quaternion = CType(obj, Quaternion)
+        Dim v2 As Quaternion = TryCast(obj, Quaternion)
+        If v2 Is Nothing Then Return &HF
 
         For i As Integer = 0 To 3
 
@@ -298,10 +299,11 @@ Public Class Quaternion
             End If
         End If
 
-        r.q.x(0) = (Me.q.x(0) * a + q.q.x(0) * b) * ks
-        r.q.x(1) = (Me.q.x(1) * a + q.q.x(1) * b) * ks
-        r.q.x(2) = (Me.q.x(2) * a + q.q.x(2) * b) * ks
-        r.q.x(3) = (Me.q.x(3) * a + q.q.x(3) * b) * ks
+        ' ks turns only the target, to -q, the same rotation on the shorter arc.
+        r.q.x(0) = Me.q.x(0) * a + q.q.x(0) * b * ks
+        r.q.x(1) = Me.q.x(1) * a + q.q.x(1) * b * ks
+        r.q.x(2) = Me.q.x(2) * a + q.q.x(2) * b * ks
+        r.q.x(3) = Me.q.x(3) * a + q.q.x(3) * b * ks
 
         Return r
 
@@ -311,16 +313,18 @@ Public Class Quaternion
     Public Function Slerp2(ByVal q As Quaternion, ByVal t As Double) As Quaternion
         Dim COSOMEGA As Double = Dot(q)
         Dim SINOMEGA As Double = Sqrt(1.0# - COSOMEGA * COSOMEGA)
+        Dim OMEGA As Double = Acos(COSOMEGA)
 
         Dim r As New Quaternion
 
-        If SINOMEGA = 0.0# Then
-            Return r
+        ' Equal inputs give a copy of Me, also when rounding takes the dot product past 1 and
+        ' SINOMEGA is NaN.
+        If Not SINOMEGA > 0.0# Then
+            Return CType(Clone(), Quaternion)
         End If
 
-        ' Each weight reduces to (1 - t) and t, so this is a plain linear blend without
-        ' normalisation.
-        r = (Me * ((SINOMEGA * (1.0# - t)) / SINOMEGA)) + (q * ((SINOMEGA * t) / SINOMEGA))
+        ' The weights are sin((1 - t)Ω) / sin Ω and sin(tΩ) / sin Ω.
+        r = (Me * (Sin(OMEGA * (1.0# - t)) / SINOMEGA)) + (q * (Sin(OMEGA * t) / SINOMEGA))
 
         Return r
     End Function

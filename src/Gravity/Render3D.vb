@@ -860,14 +860,12 @@ Public Class Render3D
             dy = -dy
 
 
-            ' The start depth and both slopes must follow the swap, or depth would be interpolated
-            ' from the wrong end.
+            ' The start depth must follow the swap, or depth would be interpolated from the wrong
+            ' end. The slopes are per pixel of increasing x and y, so the swap leaves them as they
+            ' are.
             Dim buf As Double = z1
             z1 = z2
             z2 = buf
-
-            axz = -axz
-            ayz = -ayz
         End If
 
         Dim i, j As Integer
@@ -1263,10 +1261,12 @@ Public Class Render3D
         ' 最上部のスキャンライン以外のクリッピング
         If (hy < -h / 2 + t) Then
             ' When the top vertex is above the viewport, the edge positions are advanced by the
-            ' rows lying above it. If the middle vertex is also above, the short side restarts at
-            ' v(1) and advances along edge 1-2, only for the rows below v(1).
+            ' rows lying above it, and the loop starts at the viewport's top row. If the middle
+            ' vertex is also above, the short side restarts at v(1) and advances along edge 1-2,
+            ' only for the rows below v(1).
             Dim ytop As Integer = CInt(-h / 2 + t)
             Dim fly As Integer = ytop - hy
+            hy = ytop
 
             If (v(1).x(1) < ytop) Then
                 z = v(1).x(0)
@@ -1852,7 +1852,9 @@ Public Class Render3D
             Dim br As SolidBrush = New SolidBrush(lbl.col)
 
             gPic.DrawString(lbl.str, lbl.fnt, br, lx, ly)
-
+            br.Dispose()
+            buf.Dispose()
+            sf.Dispose()
         End If
     End Sub
 

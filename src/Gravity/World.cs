@@ -27,7 +27,7 @@ namespace Gravity
 
             double Numerator = particle1.mass * particle2.mass * gravityConstant;
 
-            double absoluteForce = Numerator / distanceSquared(particle1, particle2);
+            double absoluteForce = Numerator / (dx * dx + dy * dy);
 
             double multiplier = absoluteForce / (Math.Abs(dx) + Math.Abs(dy));
 
@@ -52,8 +52,8 @@ namespace Gravity
 
         private double distanceSquared(Particle p1, Particle p2)
         {
-            // Despite the name, this returns |dx|+|dy|. Both the force law and the merge test use
-            // it.
+            // Despite the name, this returns |dx|+|dy|. The merge test uses it; the force law
+            // divides by the true squared distance.
             return Math.Abs(p1.location.X - p2.location.X) + Math.Abs(p1.location.Y - p2.location.Y);
         }
         /// <summary>
@@ -77,6 +77,8 @@ namespace Gravity
                         // follow indices see the change.
                         particle1.absorb(particle2);
                         particles.RemoveAt(j);
+                        // The next particle has moved into slot j, so j stays for it.
+                        j--;
                     }
 
                     //compute and add forces
@@ -111,7 +113,7 @@ namespace Gravity
             }
 
             //camera follows the particles' mass center
-            if (settings.autoCenterCamera)
+            if (settings.autoCenterCamera && particleMass > 0)
             {
                 // Mass-weighted centre. For example, masses 1 at x=0 and 3 at x=100 give x=75.
                 settings.cameraCenter.X = (int)(sumX / particleMass);

@@ -104,7 +104,10 @@ Public Class Form1Tests
         ' Untouched pixels stay transparent over the black PictureBox.
         Assert.Equal(0, before.GetPixel(5, 5).ToArgb)
 
+        Dim shown As Image = app.OnUi(Function() app.Form.PictureBox.Image)
         Thread.Sleep(500)
+        ' The frame that was shown has been replaced and released.
+        Assert.Throws(Of ArgumentException)(Function() shown.Width)
         Dim after As Bitmap = app.Picture()
         Dim changed As Integer = 0
         For y As Integer = 0 To after.Height - 1

@@ -62,26 +62,42 @@ Public Class RenderTests
     <InlineData(True)>
     <InlineData(False)>
     Public Sub LineAndSphereDrawThemselvesWithAGraphics(frustum As Boolean)
-        Dim seg() As LineData = {New LineData({P(-1, -1, 0), P(1, 1, 0)}, Color.Yellow, New Material)}
+        Dim seg() As LineData = {New LineData({P(1, 0, 0), P(3, 1, 0)}, Color.Yellow, New Material)}
         Dim sd As New SphereData(P(0, 0, 0), 1, Color.Red, Color.Lime, New Material)
+        Dim tri() As Triangle = {New Triangle({P(-3, 0, 0), P(-2, 2, 0), P(-1, 0, 0)}, P(0, 0, -1), Color.Blue, Color.Magenta, New Material)}
         Dim ln As Line
         Dim sp As Sphere
+        Dim pg As Polygon
         If frustum Then
             Dim fr As New Frustum(1, 20, -1, 1, -1, 1)
             ln = New Line(Moved(6), seg, fr)
             sp = New Sphere(Moved(4), sd, fr)
+            pg = New Polygon(Moved(6), tri, fr)
         Else
             ln = New Line(Moved(6), seg)
             sp = New Sphere(Moved(4), sd)
+            pg = New Polygon(Moved(6), tri)
         End If
-        Dim bmp As New Bitmap(200, 200)
-        Using g As Graphics = Graphics.FromImage(bmp)
-            sp.Render(New Local, g, 200, 200, 100, 100, True)
-            ln.Render(New Local, g, 200, 200, 100, 100, True)
-        End Using
-        Assert.True(Count(bmp, Color.Lime) > 20, "sphere filled")
-        Assert.True(Count(bmp, Color.Red) > 5, "sphere outlined")
-        Assert.True(Count(bmp, Color.Yellow) > 5, "line")
+        Dim draw = Function(s As Sphere, l As Line, q As Polygon) As Bitmap
+                       Dim bmp As New Bitmap(200, 200)
+                       Using g As Graphics = Graphics.FromImage(bmp)
+                           s.Render(New Local, g, 200, 200, 100, 100, True)
+                           l.Render(New Local, g, 200, 200, 100, 100, True)
+                           q.Render(New Local, g, 200, 200, 100, 100, True)
+                       End Using
+                       Return bmp
+                   End Function
+        Dim shot As Bitmap = draw(sp, ln, pg)
+        Assert.True(Count(shot, Color.Lime) > 20, "sphere filled")
+        Assert.True(Count(shot, Color.Red) > 5, "sphere outlined")
+        Assert.True(Count(shot, Color.Yellow) > 5, "line")
+        Assert.True(Count(shot, Color.Magenta) > 20, "polygon filled")
+
+        ' Copies keep the projection, so they draw the same picture.
+        Dim copy As Bitmap = draw(CType(sp.Clone, Sphere), CType(ln.Clone, Line), CType(pg.Clone, Polygon))
+        For Each c As Color In {Color.Lime, Color.Yellow, Color.Magenta}
+            Assert.Equal(Pixels(shot, c), Pixels(copy, c))
+        Next
     End Sub
 
     Private Shared Function V(ParamArray c() As Double) As Vector
@@ -159,6 +175,41 @@ Public Class RenderTests
         Assert.True(Count(bmp, Color.Yellow) > 50, "line")
         Assert.True(Count(bmp, Color.Magenta) > 50, "polygon filled with tcol, unlit")
         Assert.True(Count(bmp, Color.Lime) > 50, "sphere filled with tcol, unlit")
+    End Sub
+
+    <Fact>
+    Public Sub LineDepthFollowsTheLineWhicheverWayItRuns()
+        ' The line runs from depth 4 on the right to depth 8 on the left, crossing a magenta
+        ' triangle at depth 6 whose right part lies behind it.
+        Dim tri() As Triangle = {New Triangle({P(0, -2, 0), P(2, 2, 0), P(4, -2, 0)}, P(0, 0, -1), Color.Blue, Color.Magenta, New Material)}
+        Dim polys As New MyQueue(Of Polygon)
+        polys.Enqueue(New Polygon(Moved(6), tri))
+        Dim yellow = Function(a As Vector, b As Vector) As Integer
+                         Dim lines As New MyQueue(Of Line)
+                         lines.Enqueue(New Line(Moved(6), {New LineData({a, b}, Color.Yellow, New Material)}))
+                         Return Count(Drawn(New Render3D(New Local, lines, polys, New MyQueue(Of Sphere), New Frustum(1, 30, -1, 1, -1, 1))), Color.Yellow)
+                     End Function
+        Dim rightToLeft As Integer = yellow(P(3, 0, -2), P(-3, 0, 2))
+        Assert.True(rightToLeft > 100, "the whole line shows")
+        Assert.Equal(yellow(P(-3, 0, 2), P(3, 0, -2)), rightToLeft)
+    End Sub
+
+    <Fact>
+    Public Sub TriangleCutByTheTopEdgeFillsWhereGdiFillsIt()
+        ' The top vertex lies far above the picture.
+        Dim tri() As Triangle = {New Triangle({P(-2, -2, 0), P(0, 12, 0), P(2, -2, 0)}, P(0, 0, -1), Color.Blue, Color.Magenta, New Material)}
+        Dim fr As New Frustum(1, 30, -1, 1, -1, 1)
+        Dim pg As New Polygon(Moved(6), tri, fr)
+        Dim polys As New MyQueue(Of Polygon)
+        polys.Enqueue(pg)
+        Dim r3d As List(Of Point) = Pixels(Drawn(New Render3D(New Local, New MyQueue(Of Line), polys, New MyQueue(Of Sphere), fr)), Color.Magenta)
+        Dim gdi As New Bitmap(300, 300)
+        Using g As Graphics = Graphics.FromImage(gdi)
+            pg.Render(New Local, g, 300, 300, 150, 150, True)
+        End Using
+        Dim inGdi As Integer = r3d.Where(Function(q) gdi.GetPixel(q.X, q.Y).A > 0).Count
+        Assert.True(r3d.Count > 5000, "filled")
+        Assert.True(inGdi > r3d.Count * 0.98, inGdi & " of " & r3d.Count & " where GDI fills")
     End Sub
 
     <Theory>

@@ -43,6 +43,48 @@ Public Class SimulationTests
     End Sub
 
     <Fact>
+    Public Sub CoincidentBodiesPullNeitherWay()
+        For Each stepper As String In {"Euler", "RngKt"}
+            Dim mp() As MassPoint = Bodies(3)
+            mp(1).x = CType(mp(0).x.Clone, Vector)
+            If stepper = "Euler" Then
+                Dim e As New Euler
+                e.Init(mp, 10)
+                e.UpdateFrame()
+            Else
+                Dim rk As New RngKt
+                rk.Init(mp, 10)
+                rk.UpdateFrame()
+            End If
+            For Each p As MassPoint In mp
+                Assert.Equal(-1.0E+7, p.x.x(0))
+                Assert.Equal(New Vector(3), p.v)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RungeKuttaDragSlowsEveryBody()
+        ' Gravity off, drag on: both bodies move alike at 0.001 c and lose speed alike.
+        Dim mp() As MassPoint = Bodies(3)
+        For Each p As MassPoint In mp
+            p.v.x(1) = 0.001
+        Next
+        Dim start As MassPoint = CType(mp(1).Clone, MassPoint)
+        Dim rk As New RngKt
+        rk.Init(mp, 10)
+        rk.swa = False
+        rk.swc = True
+        rk.c = {-mp(0).mass, -mp(1).mass}
+        rk.UpdateFrame()
+        Assert.InRange(mp(1).v.x(1), 0.0, 0.000999)
+        Assert.Equal(mp(0).v.x(1), mp(1).v.x(1))
+        ' A clone taken before the step keeps the start.
+        Assert.Equal(0.001, start.v.x(1))
+        Assert.Equal(0.0, start.x.x(1))
+    End Sub
+
+    <Fact>
     Public Sub PlanetLiesOnItsKeplerOrbit()
         Const AU As Double = 1.495978707E+11
         Const C As Double = 299792458.0

@@ -18,6 +18,10 @@ Public Class ValueTypeTests
         Near(q45, id.Slerp(q90, 0.5))
         Near(q45, id.Lerp(q90, 0.5))
         Near(q90, q90.Slerp(q90, 0.3))
+        ' -q90 is the same turn: the blend takes the shorter arc to it.
+        Near(q45, id.Slerp(q90 * -1.0, 0.5))
+        Near(q45, id.Slerp2(q90, 0.5))
+        Near(q90, q90.Slerp2(q90, 0.3))
         Near(id, q90 * q90.Inverse)
 
         ' Log form: the blend of no turn and a quarter turn is an eighth turn.
@@ -25,6 +29,18 @@ Public Class ValueTypeTests
         Near(q45, ln0.Lerp(ln0.RotAxis(Z, Math.PI / 2), 0.5))
         Near(q45, ln0.Lerp(0, {ln0.RotAxis(Z, Math.PI / 2)}, {0.5}))
         Near(id, ln0.Lerp(ln0, 0.5))
+    End Sub
+
+    <Fact>
+    Public Sub XorShiftIntegersStayInTheirRange()
+        Dim mr As New MyRandom
+        Dim seen As New HashSet(Of Integer)
+        For i As Integer = 1 To 1000
+            Dim n As Integer = mr.XORSRandom(8, 5)
+            Assert.InRange(n, 5, 8)
+            seen.Add(n)
+        Next
+        Assert.Equal(4, seen.Count)
     End Sub
 
     <Fact>

@@ -29,6 +29,9 @@ Public Class VectorMatrixTests
         Dim fr As New Frustum(1, 10, -2, 3, -1, 2)
         Dim v As Vector = P(0.5, -0.25, 4)
         Near(v, fr.InvFrustum(fr.ab(v)))
+        Assert.True(fr = CType(fr.Clone, Frustum))
+        Assert.False(fr = Nothing)
+        Assert.False(fr.Equals("frustum"))
 
         ' Row 0 sets the weight to -z; depth -1 at the near plane and 10 (weight 10) at the far one.
         Dim near1 As Vector = fr.ab(P(0, 0, -1))

@@ -119,15 +119,15 @@ public class GravityProgramTests
     {
         using (var s = new Screen())
         {
-            s.Type("CreateFileTextBox", s.File("1200 100 100 1 -2", "300 140 100 0 0"));
+            s.Type("CreateFileTextBox", s.File("1200 100 100 2 -0.5", "300 140 100 0 0"));
             s.Click("CreateFromFileButton");
             Assert.Equal(2, s.Particles.Count);
             var first = s.Particles[0];
             Assert.Equal(1200, first.mass);
             Assert.Equal(new PointF(100, 100), first.location);
-            Assert.Equal(new PointF(1, -2), first.velocity);
+            Assert.Equal(new PointF(2, -0.5f), first.velocity);
 
-            // 40 px apart with radii 20 and 10: they attract and merge.
+            // 40 px apart with radii 20 and 10: the first closes in, both attract and they merge.
             s.Steps(10);
             Assert.Single(s.Particles);
             Assert.Equal("1", s.Get<Label>("particlesLabel").Text);
@@ -174,6 +174,8 @@ public class GravityProgramTests
     {
         using (var s = new Screen())
         {
+            // Reset before anything is created changes nothing.
+            s.Click("ResetCameraButton");
             s.Type("CreateFileTextBox", s.File("1000 0 0 0 0", "3000 400 0 0 0"));
             s.Click("CreateFromFileButton");
             s.Steps(1);
@@ -209,9 +211,9 @@ public class GravityProgramTests
         var a = new Particle(300, new PointF(0, 0));
         var b = new Particle(300, new PointF(100, 0), new PointF(0, 2));
         new World(box, new List<Particle> { a, b }).goOneStep();
-        // 300 * 300 * 0.1 / 100 = 90 along x, so each gains 90 / 300 = 0.3 toward the other.
-        Assert.Equal(new PointF(0.3f, 0), a.velocity);
-        Assert.Equal(new PointF(-0.3f, 2), b.velocity);
+        // 300 * 300 * 0.1 / 100² = 0.9 along x, so each gains 0.9 / 300 = 0.003 toward the other.
+        Assert.Equal(new PointF(0.003f, 0), a.velocity);
+        Assert.Equal(new PointF(-0.003f, 2), b.velocity);
 
         var c = new Particle(900, new PointF(10, 0), new PointF(1, 1));
         a.velocity = new PointF(0, 0);
