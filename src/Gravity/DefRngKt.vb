@@ -870,7 +870,8 @@ Public Class Sphere
         Dim retval As Integer = 0
 
         Dim p1 As Sphere = Me
-        Dim p2 As Sphere = DirectCast(obj, Sphere)
+        Dim p2 As Sphere = TryCast(obj, Sphere)
+        If p2 Is Nothing Then Return 1
 
         ' Only Base is compared, so Equals, = and <> treat spheres with equal Base as equal. The
         ' result is 0 or 1, never negative.

@@ -18,7 +18,8 @@ Public Class LnQuaternion
 		Implements IComparable.CompareTo
 		Dim result As Integer = 0
 		Dim lh As LnQuaternion = Me
-		Dim rh As LnQuaternion = obj
+		Dim rh As LnQuaternion = TryCast(obj, LnQuaternion)
+		If rh Is Nothing Then Return &H7
 
 		Dim i As Integer
 		For i = 0 To 2

@@ -44,7 +44,8 @@ Public Class MassPoint
 		Implements IComparable.CompareTo
 		Dim result As Integer = 0
 		Dim lh As MassPoint = Me
-		Dim rh As MassPoint = obj
+		Dim rh As MassPoint = TryCast(obj, MassPoint)
+		If rh Is Nothing Then Return &H1FFF
 
 		' Each differing field sets its own bit, from mass at &H1 to a at &H1000 in declaration
 		' order. The result therefore tells which fields differ, and zero means all are equal.

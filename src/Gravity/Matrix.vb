@@ -27,11 +27,13 @@ Public Class Matrix
     End Function
 
     ''' <summary>
-    ''' Bit i is set when row i differs, compared exactly; 0 means equal.
+    ''' Bit i is set when row i differs, compared exactly; 0 means equal. Nothing, or an object
+    ''' of another type, gives -1, every bit.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-        Dim m As Matrix = CType(obj, Matrix)
+        Dim m As Matrix = TryCast(obj, Matrix)
         Dim f As Integer = 0
+        If m Is Nothing Then Return -1
         For i As Integer = 0 To x.Length - 1
             If x(i) <> m.x(i) Then f = f Or (1 << i)
         Next

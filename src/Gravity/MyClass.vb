@@ -24,6 +24,7 @@ Public Class MyString
 	Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
 		Dim n As Integer = 0
 
+		If obj Is Nothing Then Return 1
 		Dim l As MyString = Clone()
 		Dim r As MyString = obj.Clone()
 
@@ -330,7 +331,8 @@ Public Class Planet
 		Dim n As Integer = 0
 
 		Dim l As Planet = Me
-		Dim r As Planet = obj
+		Dim r As Planet = TryCast(obj, Planet)
+		If r Is Nothing Then Return &H1FFFF
 
 		If Not (l.m_pno = r.m_pno) Then
 			n = n Or 1

@@ -22,10 +22,11 @@ Namespace Gravity
         ''' <summary>
         ''' Returns only 0 (equal) or 1 (different), never a negative value, so it cannot order
         ''' items for sorting. obj is cloned late bound, so it must expose a Clone that returns this
-        ''' same wrapper type. Nothing throws.
+        ''' same wrapper type. Nothing gives 1.
         ''' </summary>
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim i As Integer = 0
+            If obj Is Nothing Then Return 1
             Dim t1 As MyObject(Of T) = Clone()
             Dim t2 As MyObject(Of T) = obj.Clone
             If Not t1.data.CompareTo(t2.data) = 0 Then i = i Or 1
@@ -77,6 +78,7 @@ Namespace Gravity
         ''' </summary>
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim i As Integer = 0
+            If obj Is Nothing Then Return 1
             Dim t1 As MyInteger = Clone()
             Dim t2 As MyInteger = obj.Clone
             If Not t1.data.CompareTo(t2.data) = 0 Then i = i Or 1
@@ -123,6 +125,7 @@ Namespace Gravity
 
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim i As Integer = 0
+            If obj Is Nothing Then Return 1
             Dim t1 As MyDouble = Clone()
             Dim t2 As MyDouble = obj.Clone
             ' Double.CompareTo treats NaN as equal to NaN. Two wrappers holding NaN are therefore

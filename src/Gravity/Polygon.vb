@@ -34,14 +34,15 @@ Public Class Polygon
 
     ''' <summary>
     ''' Only Base is compared. The result is a bit mask (bit 0 set means Base differs, 0 means
-    ''' equal), not an ordering, and obj must be a Polygon.
+    ''' equal), not an ordering. Nothing, or an object that is not a Polygon, gives 1.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
         Dim f As Integer = 0
 
         '同じデータかのチェック
         Dim v1 As Polygon = Me
-        Dim v2 As Polygon = obj
+        Dim v2 As Polygon = TryCast(obj, Polygon)
+        If v2 Is Nothing Then Return &H1
 
         If Not v1.Base = v2.Base Then
             f = f Or &H1

@@ -43,11 +43,13 @@ Public Class Vector
 
 #Region "比較演算子"
     ''' <summary>
-    ''' Bit i is set when component i differs, compared exactly; 0 means equal.
+    ''' Bit i is set when component i differs, compared exactly; 0 means equal. Nothing, or
+    ''' an object of another type, gives -1, every bit.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-        Dim v As Vector = CType(obj, Vector)
+        Dim v As Vector = TryCast(obj, Vector)
         Dim f As Integer = 0
+        If v Is Nothing Then Return -1
         For i As Integer = 0 To x.Length - 1
             If x(i) <> v.x(i) Then f = f Or (1 << i)
         Next
