@@ -61,7 +61,7 @@ Public Class RenderTests
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
-    Public Sub LineAndSphereDrawThemselvesWithAGraphics(frustum As Boolean)
+    Public Sub LineSphereAndPolygonDrawThemselvesWithAGraphics(frustum As Boolean)
         Dim seg() As LineData = {New LineData({P(1, 0, 0), P(3, 1, 0)}, Color.Yellow, New Material)}
         Dim sd As New SphereData(P(0, 0, 0), 1, Color.Red, Color.Lime, New Material)
         Dim tri() As Triangle = {New Triangle({P(-3, 0, 0), P(-2, 2, 0), P(-1, 0, 0)}, P(0, 0, -1), Color.Blue, Color.Magenta, New Material)}
