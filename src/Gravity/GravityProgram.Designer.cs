@@ -119,7 +119,7 @@ namespace Gravity
             this.CreateFileTextBox.Name = "CreateFileTextBox";
             this.CreateFileTextBox.Size = new System.Drawing.Size(174, 20);
             this.CreateFileTextBox.TabIndex = 12;
-            this.CreateFileTextBox.Click += new System.EventHandler(this.textBox2_Click);
+            this.CreateFileTextBox.Click += new System.EventHandler(this.CreateFileTextBox_Click);
             // 
             // CreationTypeComboBox
             // 

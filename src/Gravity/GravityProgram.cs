@@ -232,7 +232,7 @@ namespace Gravity
             settings.autoCenterCamera = autoCenterCheckBox.Checked;
         }
 
-        private void textBox2_Click(object sender, EventArgs e)
+        private void CreateFileTextBox_Click(object sender, EventArgs e)
         {
             openFileDialog.ShowDialog();
         }
