@@ -50,10 +50,10 @@ namespace Gravity
             particles.Add(p);
         }
 
-        private double distanceSquared(Particle p1, Particle p2)
+        private double manhattanDistance(Particle p1, Particle p2)
         {
-            // Despite the name, this returns |dx|+|dy|. The merge test uses it; the force law
-            // divides by the true squared distance.
+            // |dx|+|dy|. The merge test uses it; the force law divides by the true squared
+            // distance.
             return Math.Abs(p1.location.X - p2.location.X) + Math.Abs(p1.location.Y - p2.location.Y);
         }
         /// <summary>
@@ -71,7 +71,7 @@ namespace Gravity
                     Particle particle2 = particles[j];
 
                     //absorb particle
-                    if (distanceSquared(particle1, particle2) < particle1.radius + particle2.radius)
+                    if (manhattanDistance(particle1, particle2) < particle1.radius + particle2.radius)
                     {
                         // Merging removes j from the shared list. The form's particle count and
                         // follow indices see the change.
