@@ -209,12 +209,12 @@ Public Class Form1
                 End If
             Next
         Next
-        Dim strConv As String = "RandomNumber.txt"
-        Dim mypgname As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift-JIS")
+        Dim fileName As String = "RandomNumber.txt"
+        Dim shiftJis As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift-JIS")
 
         ' The relative path puts the file in the current working directory, and False overwrites
         ' it. It holds the values, then a blank line, then the "i , j" pairs.
-        Dim sw1 As New IO.StreamWriter(strConv, False, mypgname)
+        Dim sw1 As New IO.StreamWriter(fileName, False, shiftJis)
         For i As Integer = 0 To Rnd.Length - 1
             sw1.WriteLine(Rnd(i))
         Next
