@@ -245,7 +245,7 @@ Public Class MyRandom
 
 	Public Function XORSRandom(ByVal nmin As Integer, ByVal nmax As Integer) As Integer	'独自の乱数処理
 		' Mod keeps the sign of the result, so user lies strictly between -1 and 1.
-		Dim user As Double = (xorsRand() Mod Int32.MaxValue) / 2147483647
+		Dim user As Double = (xorsRand() Mod Int32.MaxValue) / Int32.MaxValue
 		Dim ret As Integer
 
 		' After this swap, nmax >= nmin.
@@ -264,7 +264,7 @@ Public Class MyRandom
 	End Function
 
 	Public Function DoubleXORSRandom() As Double
-		Dim m As Double = (xorsRand() Mod Int32.MaxValue) / 2147483647
+		Dim m As Double = (xorsRand() Mod Int32.MaxValue) / Int32.MaxValue
 		' The second draw, scaled by 2^62, adds fine bits of magnitude below 2^-31.
 		Dim L As Double = (xorsRand() Mod Int32.MaxValue) / (2147483648.0 * 2147483648.0)
 
